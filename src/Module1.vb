@@ -228,7 +228,7 @@ Module Module1
             ValidateSSLCertificate(server)
             Console.WriteLine("    Creating LDAPS connection")
 
-            Using ldapConnection As LdapConnection = New LdapConnection(New LdapDirectoryIdentifier(New Uri(server).Host, 636))
+            Using ldapConnection As LdapConnection = New LdapConnection(New LdapDirectoryIdentifier(New Uri(server).Host, New Uri(server).Port))
 
                 ldapConnection.AuthType = AuthType.Basic
                 ldapConnection.SessionOptions.SecureSocketLayer = True
