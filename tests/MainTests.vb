@@ -7,9 +7,10 @@ Public Class MainTests
 
     Private Shared ReadOnly sProgramFolder As String = AppContext.BaseDirectory
     Private Shared ReadOnly sIniFile As String = Path.Combine(sProgramFolder, "kkLDAPSTester.ini")
+    Private Shared ReadOnly shippedLines As String() = File.ReadAllLines(Path.Combine(sProgramFolder, "shipped.ini"))
 
     Private Shared Function Shipped(ByVal sKey As String) As String
-        Return File.ReadAllLines(Path.Combine(sProgramFolder, "shipped.ini")).First(Function(l) l.StartsWith(sKey & "=")).Substring(sKey.Length + 1)
+        Return shippedLines.First(Function(l) l.StartsWith(sKey & "=")).Substring(sKey.Length + 1)
     End Function
 
     '## Writes the ini with the given key=value changes (the three tests false unless named) and returns what Main prints.
@@ -22,8 +23,11 @@ Public Class MainTests
             Dim kv = sChange.Split(New Char() {"="c}, 2)
             dictChanges(kv(0)) = kv(1)
         Next
-        Dim lines = File.ReadAllLines(Path.Combine(sProgramFolder, "shipped.ini")).Select(
-            Function(l) If(l.Contains("="c) AndAlso dictChanges.ContainsKey(l.Split("="c)(0)), l.Split("="c)(0) & "=" & dictChanges(l.Split("="c)(0)), l))
+        Dim lines As New List(Of String)
+        For Each sLine In shippedLines
+            Dim sKey = sLine.Split("="c)(0)
+            lines.Add(If(sLine.Contains("="c) AndAlso dictChanges.ContainsKey(sKey), sKey & "=" & dictChanges(sKey), sLine))
+        Next
         File.WriteAllLines(sIniFile, lines)
         Return RunProgram()
     End Function
