@@ -75,7 +75,7 @@ Module Module1
             If String.IsNullOrEmpty(LDAPSearchDN) Then
                 ListAllDNs(String.Format("LDAP://{0}:{1}", LDAPServer, LDAPPort), LDAPSAdminId, LDAPSAdminPassword, bListChildDNs)
             Else
-                ListLDAPDNs(String.Format("LDAP://{0}:{1}", LDAPServer, LDAPPort), LDAPSAdminId, LDAPSAdminPassword)
+                ListLDAPDNs(String.Format("LDAP://{0}:{1}/{2}", LDAPServer, LDAPPort, LDAPSearchDN), LDAPSAdminId, LDAPSAdminPassword)
             End If
         End If
 
@@ -87,7 +87,7 @@ Module Module1
             TestLDAPSConnection(String.Format("LDAPS://{0}:{1}", LDAPServer, LDAPSPort), LDAPSearchDN, LDAPSAdminId, LDAPSAdminPassword)
 
             If String.IsNullOrEmpty(LDAPSearchDN) Then
-                ListAllDNs(String.Format("LDAPS://{0}:{1}", LDAPServer, LDAPSPort), LDAPSAdminId, LDAPSAdminPassword, bListChildDNs)
+                ListAllDNs(String.Format("LDAP://{0}:{1}", LDAPServer, LDAPSPort), LDAPSAdminId, LDAPSAdminPassword, bListChildDNs, AuthenticationTypes.ServerBind Or AuthenticationTypes.SecureSocketsLayer)
             Else
                 ListLDAPSDNs(LDAPServer, LDAPSPort, LDAPSearchDN, LDAPSAdminId, LDAPSAdminPassword)
             End If
@@ -197,14 +197,15 @@ Module Module1
 
                     searcher.PageSize = 1000
 
-                    Dim results As SearchResultCollection = searcher.FindAll()
+                    Using results As SearchResultCollection = searcher.FindAll()
 
-                    Console.WriteLine("        Connection succeeded.")
+                        Console.WriteLine("        Connection succeeded.")
 
-                    '## Show child entries
-                    For Each result As SearchResult In results
-                        Console.WriteLine(String.Format("        Group: {0}", result.Properties("distinguishedname")(0)))
-                    Next
+                        '## Show child entries
+                        For Each result As SearchResult In results
+                            Console.WriteLine(String.Format("        Group: {0}", result.Properties("distinguishedname")(0)))
+                        Next
+                    End Using
 
                 End Using
 
@@ -297,11 +298,12 @@ Module Module1
                     Console.WriteLine("        " & server)
                     Console.WriteLine("    Getting child entries")
 
-                    Dim results As SearchResultCollection = searcher.FindAll()
+                    Using results As SearchResultCollection = searcher.FindAll()
 
-                    For Each result As SearchResult In results
-                        Console.WriteLine(String.Format("    Group: {0}", result.Path))
-                    Next
+                        For Each result As SearchResult In results
+                            Console.WriteLine(String.Format("    Group: {0}", result.Path))
+                        Next
+                    End Using
 
                 End Using
 
@@ -345,14 +347,14 @@ Module Module1
         End Try
     End Sub
 
-    Private Sub ListAllDNs(ByVal server As String, ByVal username As String, ByVal password As String, ByVal bShowChild As Boolean)
+    Private Sub ListAllDNs(ByVal server As String, ByVal username As String, ByVal password As String, ByVal bShowChild As Boolean, Optional ByVal authType As AuthenticationTypes = AuthenticationTypes.ServerBind)
 
         Try
             Using entry As New DirectoryEntry(server)
                 entry.Username = username
                 entry.Password = password
 
-                entry.AuthenticationType = AuthenticationTypes.ServerBind
+                entry.AuthenticationType = authType
 
                 '## Search the child objects of the domain for users and groups.
                 Using searcher As New DirectorySearcher(entry)
@@ -362,16 +364,17 @@ Module Module1
 
                     Console.WriteLine("    Listing DNs")
 
-                    Dim results As SearchResultCollection = searcher.FindAll()
+                    Using results As SearchResultCollection = searcher.FindAll()
 
-                    For Each result As SearchResult In results
-                        Console.WriteLine(String.Format("    Group: {0}", result.Path))
+                        For Each result As SearchResult In results
+                            Console.WriteLine(String.Format("    Group: {0}", result.Path))
 
-                        If bShowChild Then
-                            ListChildDNs(result.Path, username, password)
-                        End If
+                            If bShowChild Then
+                                ListChildDNs(result.Path, username, password, authType)
+                            End If
 
-                    Next
+                        Next
+                    End Using
 
                 End Using
 
@@ -383,14 +386,14 @@ Module Module1
 
     End Sub
 
-    Private Sub ListChildDNs(ByVal parentDN As String, ByVal username As String, ByVal password As String)
+    Private Sub ListChildDNs(ByVal parentDN As String, ByVal username As String, ByVal password As String, ByVal authType As AuthenticationTypes)
 
         Try
             Using entry As New DirectoryEntry(parentDN)
                 entry.Username = username
                 entry.Password = password
 
-                entry.AuthenticationType = AuthenticationTypes.ServerBind
+                entry.AuthenticationType = authType
 
                 '## Search the child objects of the domain for users and groups.
                 Using searcher As New DirectorySearcher(entry)
@@ -398,14 +401,15 @@ Module Module1
 
                     searcher.SearchScope = DirectoryServices.SearchScope.OneLevel   'Searches only the child entries in the container
 
-                    Dim results As SearchResultCollection = searcher.FindAll()
+                    Using results As SearchResultCollection = searcher.FindAll()
 
-                    For Each result As SearchResult In results
-                        Console.WriteLine(String.Format("    Groups: {0}", result.Path))
+                        For Each result As SearchResult In results
+                            Console.WriteLine(String.Format("    Groups: {0}", result.Path))
 
-                        ListChildDNs(result.Path, username, password)
+                            ListChildDNs(result.Path, username, password, authType)
 
-                    Next
+                        Next
+                    End Using
 
                 End Using
 
@@ -547,7 +551,7 @@ Module Module1
                         Dim arrGroups As Object() = sEntry.Attributes("memberOf").GetValues(GetType(String))
                         For i As Integer = 0 To arrGroups.Length - 1
                             Dim sGroup As String = CStr(arrGroups(i))
-                            Dim strGroup As String = sGroup.Split(New Char() {"="c})(1).Replace("cn", "")
+                            Dim strGroup As String = sGroup.Split(New Char() {","c})(0).Split(New Char() {"="c}, 2)(1)
                             Dim intIdx = arraylistLDAPSUserGroups.Add(strGroup)
                         Next
                         Console.WriteLine("List of user groups: " & String.Join(",", arraylistLDAPSUserGroups.ToArray()) & "    |    sEndUser=" & sEndUser)
@@ -617,7 +621,7 @@ Module Module1
                         Dim arrGroups As Object() = sEntry.Attributes("memberOf").GetValues(GetType(String))
                         For i As Integer = 0 To arrGroups.Length - 1
                             Dim sGroup As String = CStr(arrGroups(i))
-                            Dim strGroup As String = sGroup.Split(New Char() {"="c})(1).Replace("cn", "")
+                            Dim strGroup As String = sGroup.Split(New Char() {","c})(0).Split(New Char() {"="c}, 2)(1)
                             Dim intIdx = arraylistLDAPSUserGroups.Add(strGroup)
                         Next
                         Console.WriteLine("List of user groups: " & String.Join(",", arraylistLDAPSUserGroups.ToArray()) & "    |    sEndUser=" & sEndUser)

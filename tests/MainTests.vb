@@ -63,19 +63,20 @@ Public Class MainTests
 
     <Fact>
     Public Sub LdapBindListsTheChildrenOfTheBase()
-        Dim sOutput = RunMain("ldap_canconnect=true")
+        Dim sOutput = RunMain("ldap_canconnect=true", "ldapsuserssearchdn=ou=Users,dc=example,dc=com")
         Dim sServer = String.Format("LDAP://127.0.0.1:{0}/", Shipped("ldapsldapport"))
         Assert.Contains("LDAP bind succeeded.", sOutput)
         Assert.Contains("        Group: ou=Users,dc=example,dc=com", sOutput)
         Assert.Contains("        Group: ou=Groups,dc=example,dc=com", sOutput)
-        Assert.Contains("    Group: " & sServer & "ou=Users,dc=example,dc=com", sOutput)
-        Assert.Contains("    Group: " & sServer & "ou=Groups,dc=example,dc=com", sOutput)
+        Assert.Contains("    Group: " & sServer & "cn=John Smith,ou=Users,dc=example,dc=com", sOutput)
+        Assert.DoesNotContain("    Group: " & sServer & "ou=Groups,dc=example,dc=com", sOutput)
     End Sub
 
     <Fact>
     Public Sub ListAllDNsShowsChildrenOverLdapAndLdaps()
         Dim sOutput = RunMain("ldap_canconnect=true", "ldaps_usingdns_canconnect=true", "ldapsuserssearchdn=", "ldaps_listalldns=true")
-        For Each sServer In {"LDAP://127.0.0.1:" & Shipped("ldapsldapport"), "LDAPS://127.0.0.1:" & Shipped("ldapsldapsport")}
+        Assert.DoesNotContain("problem", sOutput)
+        For Each sServer In {"LDAP://127.0.0.1:" & Shipped("ldapsldapport"), "LDAP://127.0.0.1:" & Shipped("ldapsldapsport")}
             Assert.Contains("    Group: " & sServer & "/ou=Users,dc=example,dc=com", sOutput)
             Assert.Contains("    Groups: " & sServer & "/cn=John Smith,ou=Users,dc=example,dc=com", sOutput)
             Assert.Contains("    Groups: " & sServer & "/cn=Staff,ou=Groups,dc=example,dc=com", sOutput)
@@ -108,8 +109,8 @@ Public Class MainTests
         Dim sOutput = RunMain("ldaps_getgroups=true")
         Assert.Contains("Successfully authenticated user: " & Shipped("ldapsuserid"), sOutput)
         Assert.Contains("memberof: cn=Admins,ou=Groups,dc=example,dc=com, cn=Staff,ou=Groups,dc=example,dc=com", sOutput)
-        Assert.Contains("User has group: Admins,ou", sOutput)
-        Assert.Contains("User has group: Staff,ou", sOutput)
+        Assert.Contains("User has group: Admins" & Environment.NewLine, sOutput)
+        Assert.Contains("User has group: Staff" & Environment.NewLine, sOutput)
         Assert.DoesNotContain("FAIL", sOutput)
 
         Assert.Contains("    FAIL", RunMain("ldaps_getgroups=true", "ldapsuserpassword=wrong"))
@@ -126,7 +127,7 @@ Public Class MainTests
         Dim sAdminPassword = Shipped("ldapsadminpassword")
 
         Assert.True(Module1.AuthenticateUserAndRetrieveGroups(sServer, intPort, sBaseDN, sUser, Shipped("ldapsuserpassword"), sAdmin, sAdminPassword, listGroups))
-        Assert.Equal(New Object() {"Admins,ou", "Staff,ou"}, listGroups.ToArray())
+        Assert.Equal(New Object() {"Admins", "Staff"}, listGroups.ToArray())
 
         Assert.False(Module1.AuthenticateUserAndRetrieveGroups(sServer, intPort, sBaseDN, sUser, "wrong", sAdmin, sAdminPassword, listGroups))
     End Sub

@@ -2,6 +2,7 @@
 '## It holds only the members that kkLDAPSTester calls and hands the LDAP work on to System.DirectoryServices.Protocols.
 
 Public Enum AuthenticationTypes
+    SecureSocketsLayer = 2
     ServerBind = 512
 End Enum
 
@@ -9,7 +10,7 @@ Public Enum SearchScope
     OneLevel = 1
 End Enum
 
-'## An object of the directory, named by an ADsPath: "LDAP://host:port/DN" or "LDAPS://host:port/DN" (LDAPS uses SSL).
+'## An object of the directory, named by an ADsPath: "LDAP://host:port/DN"; the SecureSocketsLayer flag binds over SSL.
 '## Without a DN the path stands for the server's naming context.
 Public Class DirectoryEntry
     Implements IDisposable
@@ -38,10 +39,14 @@ Public Class DirectoryEntry
     End Sub
 
     '## Binds with Username and Password (simple bind, LDAP version 3) and returns the bound connection.
+    '## A path of any provider but LDAP fails, as ADSI has no other for a directory server.
     Public ReadOnly Property NativeObject As Object
         Get
             If ldapConnection Is Nothing Then
-                Dim bSSL As Boolean = String.Compare(sScheme, "LDAPS", True) = 0
+                If String.Compare(sScheme, "LDAP", True) <> 0 Then
+                    Throw New COMException(String.Format("Unknown provider in the path: {0}", sScheme), &H80005000)
+                End If
+                Dim bSSL As Boolean = (AuthenticationType And AuthenticationTypes.SecureSocketsLayer) <> 0
                 Dim hostPort As String() = sServer.Split(":"c)
                 Dim intPort As Integer = If(hostPort.Length > 1, Integer.Parse(hostPort(1)), If(bSSL, 636, 389))
 

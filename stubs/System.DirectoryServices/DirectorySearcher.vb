@@ -44,9 +44,14 @@ End Class
 
 Public Class SearchResultCollection
     Inherits ReadOnlyCollection(Of SearchResult)
+    Implements IDisposable
 
     Friend Sub New(ByVal listResults As IList(Of SearchResult))
         MyBase.New(listResults)
+    End Sub
+
+    '## The results are read whole by FindAll, so there is no search handle to release.
+    Public Sub Dispose() Implements IDisposable.Dispose
     End Sub
 End Class
 
