@@ -260,11 +260,11 @@ Module Module1
                     End If
 
 
-                Catch bb As DirectoryOperationException
+                Catch exOperation As DirectoryOperationException
                     Console.WriteLine("Error")
-                    Console.WriteLine(String.Format("    Exception: {0}", bb.ToString()))
-                    Console.WriteLine(String.Format("        Response.ErrorMessage: {0}", If(bb.Response?.ErrorMessage, "(none)")))
-                    Console.WriteLine(String.Format("        Response.MatchedDN: {0}", If(bb.Response?.MatchedDN, "(none)")))
+                    Console.WriteLine(String.Format("    Exception: {0}", exOperation.ToString()))
+                    Console.WriteLine(String.Format("        Response.ErrorMessage: {0}", If(exOperation.Response?.ErrorMessage, "(none)")))
+                    Console.WriteLine(String.Format("        Response.MatchedDN: {0}", If(exOperation.Response?.MatchedDN, "(none)")))
 
                 End Try
 
@@ -552,7 +552,7 @@ Module Module1
                         For i As Integer = 0 To arrGroups.Length - 1
                             Dim sGroup As String = CStr(arrGroups(i))
                             Dim strGroup As String = sGroup.Split(New Char() {","c})(0).Split(New Char() {"="c}, 2)(1)
-                            Dim intIdx = arraylistLDAPSUserGroups.Add(strGroup)
+                            arraylistLDAPSUserGroups.Add(strGroup)
                         Next
                         Console.WriteLine("List of user groups: " & String.Join(",", arraylistLDAPSUserGroups.ToArray()) & "    |    sEndUser=" & sEndUser)
                     Else
@@ -622,7 +622,7 @@ Module Module1
                         For i As Integer = 0 To arrGroups.Length - 1
                             Dim sGroup As String = CStr(arrGroups(i))
                             Dim strGroup As String = sGroup.Split(New Char() {","c})(0).Split(New Char() {"="c}, 2)(1)
-                            Dim intIdx = arraylistLDAPSUserGroups.Add(strGroup)
+                            arraylistLDAPSUserGroups.Add(strGroup)
                         Next
                         Console.WriteLine("List of user groups: " & String.Join(",", arraylistLDAPSUserGroups.ToArray()) & "    |    sEndUser=" & sEndUser)
                     Else
